@@ -35,7 +35,7 @@ Public Class Form1
             If Dir(Application.StartupPath & "\EInvoice.txt") = "" Then
                 End
             End If
-            Dim myconstr As String = String.Format("Persist Security Info = False;Data Source =db.example;Initial Catalog =RetailDb;user id =appuser;password=<password>;")
+            Dim myconstr As String = String.Format("Persist Security Info = False;Data Source =" & My.Settings.CentralDbServer & ";Initial Catalog =RetailDb;user id =appuser;password=<password>;")
 
             netcon = New SqlConnection(myconstr)
             If netcon.State <> ConnectionState.Open Then
@@ -78,7 +78,7 @@ Public Class Form1
 
 
                 Dim client1 As New WebClient()
-                Dim url1 As String = "https://api.sandbox.co.in/authenticate"
+                Dim url1 As String = My.Settings.SandboxUrl & "/authenticate"
 
                 ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
                 client1.Headers.Add("accept", "application/json")
@@ -195,7 +195,7 @@ Public Class Form1
     Sub GenerateQRCode(data As String, outputPath As String)
         Try
             Dim qrCodeData As String = data
-            Dim apiUrl As String = "https://api.qrserver.com/v1/create-qr-code/?size=200x200&data=" & data
+            Dim apiUrl As String = My.Settings.QrServerUrl & "/v1/create-qr-code/?size=200x200&data=" & data
             ' Create a WebClient to send the API request
             Dim client As New WebClient()
 
@@ -214,7 +214,7 @@ Public Class Form1
             Dim client As WebClient
 
             client = New WebClient
-            Dim gsturl As String = "https://api.sandbox.co.in/irp/tax-payer/authenticate?force=true&gstin=" & gstin
+            Dim gsturl As String = My.Settings.SandboxUrl & "/irp/tax-payer/authenticate?force=true&gstin=" & gstin
 
             InvoiceResuest = "{""username"":""" & Username & """,""password"":""" & password & """}"
             client.Headers.Add("accept", "application/json")
@@ -243,7 +243,7 @@ Public Class Form1
     Function GenerateIRN(Accesskey As String) As String
         Try
             Dim client As New WebClient()
-            Dim url As String = "https://api.sandbox.co.in/irp/tax-payer/e-invoice"
+            Dim url As String = My.Settings.SandboxUrl & "/irp/tax-payer/e-invoice"
 
             client.Headers.Add("accept", "application/json")
             client.Headers.Add("Authorization", Accesskey)

@@ -43,6 +43,33 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("db.example")>  _
+        Public ReadOnly Property CentralDbServer() As String
+            Get
+                Return CType(Me("CentralDbServer"),String)
+            End Get
+        End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://api.sandbox.co.in")>  _
+        Public ReadOnly Property SandboxUrl() As String
+            Get
+                Return CType(Me("SandboxUrl"),String)
+            End Get
+        End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://api.qrserver.com")>  _
+        Public ReadOnly Property QrServerUrl() As String
+            Get
+                Return CType(Me("QrServerUrl"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
