@@ -118,8 +118,9 @@ Public Class UploadTests
         Dim bill = Sql("ShopDb", "select * from SalesOtherDet")
         Dim logged = Sql("RetailDb", "select * from EInvoiceBills")
         Assert.True(Upload())
-        Assert.Contains("Duplicate IRN", Answer())
-        Assert.DoesNotContain("SignedInvoice", Answer())
+        Dim refusal = Answer()
+        Assert.Contains("Duplicate IRN", refusal)
+        Assert.DoesNotContain("SignedInvoice", refusal)
         Assert.Equal(bill, Sql("ShopDb", "select * from SalesOtherDet"))
         Assert.Equal(logged, Sql("RetailDb", "select * from EInvoiceBills"))
     End Sub
@@ -136,10 +137,10 @@ Public Class UploadTests
     End Sub
 
     <Theory>
-    <InlineData("RetailDb", "delete from einvoiceapi")>
-    <InlineData("RetailDb", "drop table einvoiceacctoken")>
-    Sub FailureIsShownAndNoBillIsLogged(db As String, breaking As String)
-        Sql(db, breaking)
+    <InlineData("delete from einvoiceapi")>
+    <InlineData("drop table einvoiceacctoken")>
+    Sub FailureIsShownAndNoBillIsLogged(breaking As String)
+        Sql("RetailDb", breaking)
         Assert.True(Upload())
         Assert.False(File.Exists(Path.Combine(App, "EInvoiceResult.txt")))
         Assert.Empty(Sql("RetailDb", "select * from EInvoiceBills"))
