@@ -74,6 +74,7 @@ Public Class Form1
             dbServer = sr.ReadLine()
             dbpwd = sr.ReadLine()
             dbuserid = sr.ReadLine()
+            sr.Close()
             If dbAccessToken = "" Then
 
 
@@ -150,6 +151,7 @@ Public Class Form1
                 cmd.Parameters.AddWithValue("@result", If(EInvoiceResult, ""))
                 cmd.Parameters.AddWithValue("@Entrefno", If(Entrefno, ""))
                 cmd.ExecuteNonQuery()
+                dbcon.Close()
 
                 apiquery = " Delete from EInvoiceBills where Companyid = @Companyid and Entrefno = @Entrefno"
                 apiquery += " Insert into EInvoiceBills(Companyid,Entrefno,UserName,Password,Gstin,ackNo,ackDt)"
@@ -202,7 +204,7 @@ Public Class Form1
             ' Download the QR code image from the API response
             client.DownloadFile(apiUrl, outputPath)
         Catch ex As Exception
-            Console.WriteLine("Error: " & ex.Message)
+            MsgBox("QR code image not saved: " & ex.Message)
         End Try
 
     End Sub
@@ -216,7 +218,7 @@ Public Class Form1
             client = New WebClient
             Dim gsturl As String = My.Settings.SandboxUrl & "/irp/tax-payer/authenticate?force=true&gstin=" & gstin
 
-            InvoiceResuest = "{""username"":""" & Username & """,""password"":""" & password & """}"
+            InvoiceResuest = "{""username"":""" & Replace(Replace(Username, "\", "\\"), """", "\""") & """,""password"":""" & Replace(Replace(password, "\", "\\"), """", "\""") & """}"
             client.Headers.Add("accept", "application/json")
             client.Headers.Add("Authorization", Token)
             client.Headers.Add("x-api-key", apikey)
@@ -236,7 +238,7 @@ Public Class Form1
             Result = Replace(Result, "access_token:", "")
 
         Catch ex As Exception
-            Result = ex.Message
+            Throw New Exception("Tax payer sign-in failed: " & ex.Message, ex)
         End Try
         Return Result
     End Function
@@ -262,7 +264,7 @@ Public Class Form1
                 Dim response As String = Encoding.UTF8.GetString(responseBytes1)
                 Return response
             Catch ex As Exception
-                Console.WriteLine("Request failed with error: " & ex.Message)
+                Return "Request failed with error: " & ex.Message
             End Try
 
 

@@ -67,11 +67,12 @@ Module WebApi
     End Function
 
     ' Registers an invoice of the e-invoice schema for the tax payer with GSTIN taxPayer; a refusal is an answer
-    ' with the reason and without SignedInvoice. Form1 reads the fields of the answer by their place.
+    ' with the reason and without SignedInvoice, a body that is no JSON a bad request (HTTP 400). Form1 reads the
+    ' fields of the answer by their place.
     Function Register(text As String, taxPayer As String) As String
         Dim invoice As JsonNode, docType, docNo, docDate, seller, buyer, total As String, hsn As List(Of String), year As Integer
+        invoice = JsonNode.Parse(text)
         Try
-            invoice = JsonNode.Parse(text)
             docType = invoice("DocDtls")("Typ").ToString()
             docNo = invoice("DocDtls")("No").ToString()
             docDate = invoice("DocDtls")("Dt").ToString()

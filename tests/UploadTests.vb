@@ -53,23 +53,23 @@ Public Class UploadTests
         End Using
     End Function
 
-    ' Runs WAUpload until it ends, closing its message box; True when it showed one.
-    Function Upload() As Boolean
+    ' Runs WAUpload until it ends, closing its message boxes; returns how many it showed.
+    Function Upload() As Integer
         Dim start As New ProcessStartInfo("mono", "WAUpload.exe") With {.WorkingDirectory = App}
         start.Environment("MONO_IOMAP") = "all"
-        Dim shown = False, deadline = Now.AddSeconds(60)
+        Dim shown As New HashSet(Of String), deadline = Now.AddSeconds(60)
         Using program = Process.Start(start)
             Do Until program.WaitForExit(500)
                 Dim box = Xdotool("search --name ^WAUpload$")
                 If box <> "" Then
-                    shown = True
+                    shown.Add(box.Split(vbLf)(0))
                     Xdotool($"windowactivate --sync {box.Split(vbLf)(0)} key Return")
                 End If
                 If Now > deadline Then program.Kill()
             Loop
             Assert.True(Now < deadline, "WAUpload did not end")
         End Using
-        Return shown
+        Return shown.Count
     End Function
 
     Shared Function Xdotool(arguments As String) As String
@@ -85,7 +85,7 @@ Public Class UploadTests
 
     <Fact>
     Sub UploadStoresIrnAckAndQrCode()
-        Assert.True(Upload())
+        Assert.Equal(1, Upload())
         Dim result = Answer()
         Dim field = Function(name As String) Regex.Match(result, $"""{name}"":""?([^"",]+)").Groups(1).Value
         Assert.Matches("^[0-9a-f]{64}$", field("Irn"))
@@ -117,19 +117,22 @@ Public Class UploadTests
         Upload()
         Dim bill = Sql("ShopDb", "select * from SalesOtherDet")
         Dim logged = Sql("RetailDb", "select * from EInvoiceBills")
-        Assert.True(Upload())
+        Assert.Equal(1, Upload())
         Dim refusal = Answer()
         Assert.Contains("Duplicate IRN", refusal)
         Assert.DoesNotContain("SignedInvoice", refusal)
         Assert.Equal(bill, Sql("ShopDb", "select * from SalesOtherDet"))
         Assert.Equal(logged, Sql("RetailDb", "select * from EInvoiceBills"))
+        File.WriteAllText(Path.Combine(App, "E-INVOICE_V4_JSON.json"), "{""Version"":""1.1"",")
+        Assert.Equal(1, Upload())
+        Assert.Contains("(400)", Answer())
     End Sub
 
     <Fact>
     Sub WithoutEInvoiceTxtItEndsAtOnce()
         File.Delete(Path.Combine(App, "EInvoice.txt"))
         Dim clock = Stopwatch.StartNew()
-        Assert.False(Upload())
+        Assert.Equal(0, Upload())
         Assert.True(clock.Elapsed.TotalSeconds < 15)
         Assert.False(File.Exists(Path.Combine(App, "EInvoiceResult.txt")))
         Assert.Empty(Directory.GetFiles(Path.Combine(App, "Pdf")))
@@ -139,10 +142,19 @@ Public Class UploadTests
     <Theory>
     <InlineData("delete from einvoiceapi")>
     <InlineData("drop table einvoiceacctoken")>
+    <InlineData("insert into einvoiceacctoken values ('revoked', datetime('now', 'localtime'))")>
     Sub FailureIsShownAndNoBillIsLogged(breaking As String)
         Sql("RetailDb", breaking)
-        Assert.True(Upload())
+        Assert.Equal(1, Upload())
         Assert.False(File.Exists(Path.Combine(App, "EInvoiceResult.txt")))
         Assert.Empty(Sql("RetailDb", "select * from EInvoiceBills"))
+    End Sub
+
+    <Fact>
+    Sub FailedQrImageIsShownAndTheBillStored()
+        Directory.Delete(Path.Combine(App, "Pdf"))
+        Assert.Equal(2, Upload())
+        Assert.Matches("^[0-9a-f]{64}$", Assert.Single(Sql("ShopDb", "select irnNo from SalesOtherDet")))
+        Assert.Single(Sql("RetailDb", "select * from EInvoiceBills"))
     End Sub
 End Class
