@@ -60,10 +60,10 @@ Public Class UploadTests
         Dim shown As New HashSet(Of String), deadline = Now.AddSeconds(60)
         Using program = Process.Start(start)
             Do Until program.WaitForExit(500)
-                Dim box = Xdotool("search --name ^WAUpload$")
+                Dim box = Xdotool("search --name ^WAUpload$").Split(vbLf)(0)
                 If box <> "" Then
-                    shown.Add(box.Split(vbLf)(0))
-                    Xdotool($"windowactivate --sync {box.Split(vbLf)(0)} key Return")
+                    shown.Add(box)
+                    Xdotool($"windowactivate --sync {box} key Return")
                 End If
                 If Now > deadline Then program.Kill()
             Loop
