@@ -109,9 +109,9 @@ Public Class Form1
 
             Dim AccessKey As String = getAccesskey(dbAccessToken)
             Dim EInvoiceResult As String = GenerateIRN(AccessKey)
-            Dim sssw As StreamWriter = File.CreateText(Application.StartupPath & "\EInvoiceResult.txt")
-            sssw.WriteLine(EInvoiceResult)
-            sssw.Close()
+            Dim resultWriter As StreamWriter = File.CreateText(Application.StartupPath & "\EInvoiceResult.txt")
+            resultWriter.WriteLine(EInvoiceResult)
+            resultWriter.Close()
             Dim StrArray() As String
             Dim irn As String
             Dim SignedInvoice As String
@@ -212,13 +212,13 @@ Public Class Form1
     Function getAccesskey(Token As String) As String
         Dim Result As String
         Try
-            Dim InvoiceResuest As String
+            Dim signInRequest As String
             Dim client As WebClient
 
             client = New WebClient
             Dim gsturl As String = My.Settings.SandboxUrl & "/irp/tax-payer/authenticate?force=true&gstin=" & gstin
 
-            InvoiceResuest = "{""username"":""" & Replace(Replace(Username, "\", "\\"), """", "\""") & """,""password"":""" & Replace(Replace(password, "\", "\\"), """", "\""") & """}"
+            signInRequest = "{""username"":""" & Replace(Replace(Username, "\", "\\"), """", "\""") & """,""password"":""" & Replace(Replace(password, "\", "\\"), """", "\""") & """}"
             client.Headers.Add("accept", "application/json")
             client.Headers.Add("Authorization", Token)
             client.Headers.Add("x-api-key", apikey)
@@ -227,7 +227,7 @@ Public Class Form1
 
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
-            Dim responseBytes As Byte() = client.UploadData(gsturl, "POST", Encoding.UTF8.GetBytes(InvoiceResuest))
+            Dim responseBytes As Byte() = client.UploadData(gsturl, "POST", Encoding.UTF8.GetBytes(signInRequest))
 
             Dim response As String = Encoding.UTF8.GetString(responseBytes)
             Dim StrArray() As String
