@@ -257,11 +257,11 @@ Public Class Form1
 
             Dim FilePath As String = Application.StartupPath & "\E-INVOICE_V4_JSON.json"
             Dim data As String = File.ReadAllText(FilePath)
-            Dim responseBytes As Byte() = System.Text.Encoding.UTF8.GetBytes(data)
+            Dim requestBytes As Byte() = System.Text.Encoding.UTF8.GetBytes(data)
 
             Try
-                Dim responseBytes1 As Byte() = client.UploadData(url, "POST", responseBytes)
-                Dim response As String = Encoding.UTF8.GetString(responseBytes1)
+                Dim responseBytes As Byte() = client.UploadData(url, "POST", requestBytes)
+                Dim response As String = Encoding.UTF8.GetString(responseBytes)
                 Return response
             Catch ex As Exception
                 Return "Request failed with error: " & ex.Message
