@@ -27,7 +27,6 @@ Public Class Form1
         Try
 
 
-            Dim con As New SqlConnection
             Dim cmd As New SqlCommand
             Dim dt As New DataTable
             Dim sqlda As New SqlClient.SqlDataAdapter
@@ -196,7 +195,6 @@ Public Class Form1
 
     Sub GenerateQRCode(data As String, outputPath As String)
         Try
-            Dim qrCodeData As String = data
             Dim apiUrl As String = My.Settings.QrServerUrl & "/v1/create-qr-code/?size=200x200&data=" & data
             ' Create a WebClient to send the API request
             Dim client As New WebClient()
